@@ -1,0 +1,9 @@
+' STAND-IN for the VB6 compatibility library (Microsoft.VisualBasic.Compatibility), which is not to
+' be had here: Format only, handed on to Microsoft.VisualBasic's Format.
+Namespace Global.Microsoft.VisualBasic.Compatibility.VB6
+    Public Module Support
+        Public Function Format(ByVal Expression As Object, Optional ByVal Style As String = "") As String
+            Return Strings.Format(Expression, Style)
+        End Function
+    End Module
+End Namespace
