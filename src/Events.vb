@@ -267,7 +267,7 @@ E0:
                     'Load Stimulus:
                     lChan = Val(.Item(lRow, "EL LEFT"))
                     szLeft = ""
-                    frmMain.SetStatus("Stimulus for the left ear:" & TStr(lChan) & "/" & TStr(gfreqParL(lChan - 1).sAmp - sRovingLevel))
+                    frmMain.SetStatus("Stimulus for the left ear:" & TStr(lChan) & "/" & TStr(gfreqParL(lChan - 1).sAmp + sRovingLevel))
                     szError = CreateStimulus(lChan, 0, gfreqParL(lChan - 1).sAmp + sRovingLevel, szLeft)
                     If Len(szError) Then GoTo E1
 

@@ -176,7 +176,7 @@ Public Class frmExp
         If mEnabled Or lResponse = 258 Then mResponse = lResponse
     End Sub
 
-    Private Sub frmExp_KeyDown(ByVal sender As Object, ByVal e As KeyEventArgs) Handles Me.KeyDown
+    Friend Sub frmExp_KeyDown(ByVal sender As Object, ByVal e As KeyEventArgs) Handles Me.KeyDown
         e.Handled = True
         If e.KeyCode = Keys.Escape Then
             Respond(258)

@@ -10,7 +10,7 @@ Public Class frmMain
     Friend dgvItems As New DataGridView
     Friend cboExpType As New ToolStripComboBox
     Friend mnuResults As New ToolStripMenuItem("Results")
-    Private lblStatus As New ToolStripStatusLabel With {.Spring = True, .TextAlign = ContentAlignment.MiddleLeft}
+    Friend lblStatus As New ToolStripStatusLabel With {.Spring = True, .TextAlign = ContentAlignment.MiddleLeft}
     Friend prgProgress As New ToolStripProgressBar
     Friend lblOutput() As ToolStripStatusLabel = {New ToolStripStatusLabel("Left"), New ToolStripStatusLabel("Right")}
     Friend lblDevice As New ToolStripStatusLabel("Disconnected")
@@ -63,7 +63,7 @@ Public Class frmMain
         Return dgvItems.CurrentCell.RowIndex
     End Function
 
-    Friend Sub StimulateSelected()
+    Private Sub StimulateSelected()
         Dim lRow As Integer = SelectedRow()
         Dim lTO As Integer
         Dim szLeft As String = "", szRight As String = ""
@@ -77,7 +77,7 @@ Public Class frmMain
         End If
     End Sub
 
-    Friend Sub StartExperiment()
+    Private Sub StartExperiment()
         Dim lRow As Integer = SelectedRow()
         If lRow < 0 Then Exit Sub
         ItemList.ItemIndex = lRow
@@ -88,7 +88,7 @@ Public Class frmMain
         If Len(szResult) Then MsgBox(szResult, MsgBoxStyle.Exclamation, "Start Experiment")
     End Sub
 
-    Friend Sub Connect()
+    Private Sub Connect()
         gblnConnectLeft = False
         gblnConnectRight = False
         ExpSuite.Events.OnConnect()
@@ -98,7 +98,7 @@ Public Class frmMain
         lblDevice.Text = "Connected"
     End Sub
 
-    Friend Sub Disconnect()
+    Private Sub Disconnect()
         gStimDevice.Disconnect(0)
         gStimDevice.Disconnect(1)
         ExpSuite.Events.OnDisconnect()
