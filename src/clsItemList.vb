@@ -57,7 +57,7 @@ Public Class clsItemList
     ''' <summary>A cell; vCol is a column's index or its name (case-insensitive).</summary>
     Default Public Property Item(ByVal lRow As Integer, ByVal vCol As Object) As String
         Get
-            Return CStr(mGrid.Rows(lRow).Cells(ColIndex(vCol)).Value)
+            Return CStr(mGrid.Rows(lRow).Cells(ColIndex(vCol)).Value) & ""
         End Get
         Set(ByVal value As String)
             mGrid.Rows(lRow).Cells(ColIndex(vCol)).Value = value

@@ -5,6 +5,19 @@ Imports Xunit
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
+''' <summary>The tests share one running program; its windows are closed after the last test.</summary>
+<CollectionDefinition("Program")>
+Public Class ProgramCollection
+    Implements ICollectionFixture(Of ProgramCollection), IDisposable
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each frm As Form In Application.OpenForms.Cast(Of Form)().ToArray()
+            frm.Dispose()
+        Next
+        ExpSuite.My.MyProject.Forms.frmSettings.Dispose()
+    End Sub
+End Class
+
 ''' <summary>Starts the program once, as its start does, and drives its main window.</summary>
 Module Program
     Public ReadOnly Property Main As frmMain

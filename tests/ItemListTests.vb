@@ -1,6 +1,7 @@
 Imports ExpSuite
 Imports Xunit
 
+<Collection("Program")>
 Public Class ItemListTests
     Private Shared ReadOnly Defaults() As String = {"250", "1000", "0", "5"}
 

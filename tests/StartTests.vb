@@ -1,6 +1,7 @@
 Imports ExpSuite
 Imports Xunit
 
+<Collection("Program")>
 Public Class StartTests
     <Fact>
     Public Sub MainWindowShowsItemColumnsTypesAndResultViews()

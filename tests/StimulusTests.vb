@@ -3,6 +3,7 @@ Imports System.Windows.Forms
 Imports ExpSuite
 Imports Xunit
 
+<Collection("Program")>
 Public Class StimulusTests
     ''' <summary>One electrode per side with THR 100, MCL 110, Amp 105, step 5; connected, item list made.</summary>
     Private Sub Prepare(ByVal szStimLength As String)
@@ -29,13 +30,15 @@ Public Class StimulusTests
     <Fact>
     Public Sub CancelStopsCreatingStimuli()
         Prepare("250")
-        Using tmr As New Timer With {.Interval = 1}
-            AddHandler tmr.Tick, Sub() Click("Cancel")
-            tmr.Start()
-            Click("Create All Stimuli")
-        End Using
+        AddHandler Main.lblStatus.TextChanged, AddressOf CancelOnFirstStimulus
+        Click("Create All Stimuli")
+        RemoveHandler Main.lblStatus.TextChanged, AddressOf CancelOnFirstStimulus
         Assert.Equal("Creating of stimuli canceled!", Main.lblStatus.Text)
-        Assert.True(Directory.GetFiles(gszStimPath).Length < 6)
+        Assert.Single(Directory.GetFiles(gszStimPath))
+    End Sub
+
+    Private Sub CancelOnFirstStimulus(ByVal sender As Object, ByVal e As EventArgs)
+        If Main.lblStatus.Text.StartsWith("Stimulus for") Then Click("Cancel")
     End Sub
 
     <Fact>
