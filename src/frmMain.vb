@@ -12,8 +12,8 @@ Public Class frmMain
     Friend mnuResults As New ToolStripMenuItem("Results")
     Friend lblStatus As New ToolStripStatusLabel With {.Spring = True, .TextAlign = ContentAlignment.MiddleLeft}
     Friend prgProgress As New ToolStripProgressBar
-    Friend lblOutput() As ToolStripStatusLabel = {New ToolStripStatusLabel("Left"), New ToolStripStatusLabel("Right")}
-    Friend lblDevice As New ToolStripStatusLabel("Disconnected")
+    Private lblOutput() As ToolStripStatusLabel = {New ToolStripStatusLabel("Left"), New ToolStripStatusLabel("Right")}
+    Private lblDevice As New ToolStripStatusLabel("Disconnected")
 
     Public Sub New()
         Text = "ExpSuite - Loudness Balancing"

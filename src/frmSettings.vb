@@ -104,7 +104,7 @@ Public Class frmSettings
     End Sub
 
     ''' <summary>"" when szValue keeps the rules that the constant's flags set, else the message.</summary>
-    Friend Function CheckConstant(ByVal c As EXPCONSTANT, ByVal szValue As String) As String
+    Private Function CheckConstant(ByVal c As EXPCONSTANT, ByVal szValue As String) As String
         Dim dValue As Double = Val(szValue)
         If (c.Flags And VariableFlags.vfMin) <> 0 And dValue < c.dMin Then Return c.szName & " must be at least " & TStr(c.dMin) & " " & c.szUnit & "."
         If (c.Flags And VariableFlags.vfMax) <> 0 And dValue > c.dMax Then Return c.szName & " must be at most " & TStr(c.dMax) & " " & c.szUnit & "."

@@ -40,9 +40,9 @@ Public Class ItemListTests
         Using dlg As New DialogAnswerer()
             Program.Settings({"250", "1000", "0", "0"}, "1", "1", 1, dlg)
             Program.Settings({"0", "1000", "0", "5"}, "1", "1", 1, dlg)
-            Program.Settings({"250", "1000", "-1", "5"}, "1", "1", 1, dlg)
+            Program.Settings({"1001", "1000", "0", "5"}, "1", "1", 1, dlg)
             Assert.Equal({"Adaptation Step may not be 0.", "Stimulus Length must be at least 1 ms.",
-                          "Roving Level must be at least 0 +/- dB or cu."}, dlg.Messages)
+                          "Stimulus Length must be at most 1000 ms."}, dlg.Messages)
         End Using
         Assert.NotEqual(0.0F, gsAdaptationStep)
     End Sub

@@ -50,7 +50,7 @@ Public Class StimulusTests
         Dim twOld As TextWriter = Console.Out
         Console.SetOut(swOut)
         Try
-            Using New DialogAnswerer(DialogAnswerer.Input("2"), DialogAnswerer.Input(""))
+            Using New DialogAnswerer(DialogAnswerer.Input("2")) 'the second roving box is canceled
                 Click("Stimulate Selected")
                 Click("Stimulate Selected")
             End Using
