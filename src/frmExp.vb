@@ -145,22 +145,23 @@ Public Class frmExp
 
     Public Sub ShowEndScreen()
         ShowScreen(False, False)
-        lblRequest.Text = "Vielen Dank!"
-        lblRequest.ForeColor = Color.Empty
+        SetRequestText("Vielen Dank!", Color.Empty)
         lblRequest.Visible = True
     End Sub
 
     Public Sub EnableResponse(ByVal b As Boolean)
-        mEnabled = True
-        For Each btn As Button In mButtons
-            btn.Enabled = True
-        Next
+        SetResponse(True)
     End Sub
 
     Public Sub DisableResponse()
-        mEnabled = False
+        SetResponse(False)
+    End Sub
+
+    ''' <summary>Response buttons and keys on or off; a response given while off is dropped.</summary>
+    Private Sub SetResponse(ByVal bOn As Boolean)
+        mEnabled = bOn
         For Each btn As Button In mButtons
-            btn.Enabled = False
+            btn.Enabled = bOn
         Next
     End Sub
 
