@@ -165,7 +165,7 @@ Friend Module Events
         End Select
         frmExp.SetResponseKeys(lResponseKeys, Keys.Add, Keys.Add)
 
-        frmExp.SetRequestText(gszExpRequestText(glExpType), Color.Empty)
+        frmExp.SetRequestText(gszExpRequestText(lType), Color.Empty)
 
         frmExp.Show()
         frmExp.SetSize(rectPos.Left, rectPos.Width, rectPos.Top, rectPos.Height)
