@@ -1,4 +1,3 @@
-Imports System.IO
 Imports System.Windows.Forms
 Imports ExpSuite
 Imports Xunit
@@ -6,16 +5,11 @@ Imports Xunit
 <Collection("Program")>
 Public Class ExperimentTests
     ''' <summary>
-    ''' Connected, one electrode per side (THR 100, MCL 110, Amp 105, step 5, roving 0), two items; runs
+    ''' Prepared as for stimulation, stimulus length 20 ms, two items; runs
     ''' Start Experiment on the first item while the subject presses the keys, each when the screen takes it.
     ''' </summary>
     Private Function Run(ByVal ParamArray presses() As Keys) As DialogAnswerer
-        gszStimPath = Path.Combine(Path.GetTempPath(), "ExpSuiteTests", Guid.NewGuid().ToString())
-        Program.Settings({"20", "1000", "0", "5"}, "1", "1", 1)
-        ChooseType(1)
-        Click("Connect")
-        Click("Create Item List")
-        Main.dgvItems.CurrentCell = Main.dgvItems(0, 0)
+        PrepareStimulation("20")
         glPreStimBreak = 10 : glPreStimVisu = 10 : glInterStimBreak = 10 : glPostStimVisu = 10
         Dim subject As New Queue(Of Keys)(presses)
         Dim dlg As New DialogAnswerer()

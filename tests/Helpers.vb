@@ -74,6 +74,19 @@ Module Program
         If answer Is Nothing Then dlg.Dispose()
     End Sub
 
+    ''' <summary>
+    ''' One electrode per side with THR 100, MCL 110, Amp 105, step 5, roving 0, stimuli in a new folder;
+    ''' Adaptive, connected, item list made and its first item selected.
+    ''' </summary>
+    Public Sub PrepareStimulation(ByVal szStimLength As String)
+        gszStimPath = IO.Path.Combine(IO.Path.GetTempPath(), "ExpSuiteTests", Guid.NewGuid().ToString())
+        Program.Settings({szStimLength, "1000", "0", "5"}, "1", "1", 1)
+        ChooseType(1)
+        Click("Connect")
+        Click("Create Item List")
+        Main.dgvItems.CurrentCell = Main.dgvItems(0, 0)
+    End Sub
+
     Public Sub ChooseType(ByVal lType As Integer)
         Main.cboExpType.SelectedIndex = lType
     End Sub

@@ -5,19 +5,9 @@ Imports Xunit
 
 <Collection("Program")>
 Public Class StimulusTests
-    ''' <summary>One electrode per side with THR 100, MCL 110, Amp 105, step 5; connected, item list made.</summary>
-    Private Sub Prepare(ByVal szStimLength As String)
-        gszStimPath = Path.Combine(Path.GetTempPath(), "ExpSuiteTests", Guid.NewGuid().ToString())
-        Program.Settings({szStimLength, "1000", "0", "5"}, "1", "1", 1)
-        ChooseType(1)
-        Click("Connect")
-        Click("Create Item List")
-        Main.dgvItems.CurrentCell = Main.dgvItems(0, 0)
-    End Sub
-
     <Fact>
     Public Sub CreateAllStimuliWritesEachLevelPerSideAndTheSilence()
-        Prepare("250")
+        PrepareStimulation("250")
         Click("Create All Stimuli")
         Assert.Equal({"L1_100.stim", "L1_105.stim", "L1_110.stim", "R1_100.stim", "R1_105.stim", "R1_110.stim", "silence_00.stim", "silence_01.stim"},
                      Directory.GetFiles(gszStimPath).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f, StringComparer.Ordinal).ToArray())
@@ -29,7 +19,7 @@ Public Class StimulusTests
 
     <Fact>
     Public Sub CancelStopsCreatingStimuli()
-        Prepare("250")
+        PrepareStimulation("250")
         AddHandler Main.lblStatus.TextChanged, AddressOf CancelOnFirstStimulus
         Click("Create All Stimuli")
         RemoveHandler Main.lblStatus.TextChanged, AddressOf CancelOnFirstStimulus
@@ -43,7 +33,7 @@ Public Class StimulusTests
 
     <Fact>
     Public Sub StimulateSelectedPlaysEachEarAtItsRovedLevelAndNamesTheFiles()
-        Prepare("20")
+        PrepareStimulation("20")
         Dim szStatus As New List(Of String)
         AddHandler Main.lblStatus.TextChanged, Sub() szStatus.Add(Main.lblStatus.Text)
         Dim swOut As New StringWriter
@@ -68,7 +58,7 @@ Public Class StimulusTests
 
     <Fact>
     Public Sub StimulateSelectedBeforeConnectShowsTheDevicesErrorAndStimulateAllIsNotImplemented()
-        Prepare("20")
+        PrepareStimulation("20")
         Click("Disconnect")
         Using dlg As New DialogAnswerer(DialogAnswerer.Input("0"))
             Click("Stimulate Selected")
