@@ -498,7 +498,7 @@ E2:
         Dim szError As String
 
         Dim szLeft, szRight As String
-        Dim sLeft, sRight As Double
+        Dim sElLeft, sElRight As Double
         Dim sAmpLeft, sAmpRight As Single
 
         Dim bAdditionalNoise As Boolean
@@ -516,7 +516,7 @@ E2:
 
         Dim szStim As String
 
-        Dim sHalfVolumeDiff As Boolean
+        Dim bWarning As Boolean
         Dim lReversals As Integer
 
         frmExp.SetProgress(0.0, "")
@@ -560,16 +560,16 @@ E2:
 
                     Do
                         .ItemStamp("*")
-                        sLeft = CInt(.Item(.ItemIndex, "EL LEFT"))
-                        sRight = CInt(.Item(.ItemIndex, "EL RIGHT"))
+                        sElLeft = CInt(.Item(.ItemIndex, "EL LEFT"))
+                        sElRight = CInt(.Item(.ItemIndex, "EL RIGHT"))
                         lOrder = CInt(.Item(.ItemIndex, "ORDER"))
                         ' Start offset in whole adaptation steps, drawn anew for each item.
                         ' With Roving Level 3 and step 1, N = 3, and 2*3*Rnd()-3 lies between
                         ' -3 and 3 before CInt rounds it.
                         sRoving = CInt(2 * Int(gsRovingLevel / gsAdaptationStep) * Rnd() - Int(gsRovingLevel / gsAdaptationStep))
-                        szStim = "[Start] El L: " & TStr(sLeft) & " El R: " & TStr(sRight) & " "
+                        szStim = "[Start] El L: " & TStr(sElLeft) & " El R: " & TStr(sElRight) & " "
                         lReversals = 0
-                        sHalfVolumeDiff = False
+                        bWarning = False
 
                         'start adaptation
                         Do
@@ -580,34 +580,34 @@ E2:
                             ' After a repeat answer or a clamp, the limits are not tested on
                             ' this pass and sAmpRight keeps its value from the previous pass.
                             ' Only sAmpLeft is recomputed below.
-                            If sHalfVolumeDiff Then
+                            If bWarning Then
                                 frmExp.SetRequestText("Bitte überprüfen Sie Ihre Entscheidungen mehrfach!", Color.Red)
-                                sHalfVolumeDiff = True
+                                bWarning = True
                             Else
-                                sHalfVolumeDiff = False
+                                bWarning = False
                                 'Min&Max Orthogonal (kein Problem der Elektrode)
                                 'left:
-                                With gfreqParL(CInt(sLeft) - 1)
+                                With gfreqParL(CInt(sElLeft) - 1)
                                     If sRoving > Fix((.sMCL - .sAmp) / gsAdaptationStep) Then
                                         sRoving = Fix((.sMCL - .sAmp) / gsAdaptationStep)
-                                        sHalfVolumeDiff = True
+                                        bWarning = True
                                         frmExp.SetRequestText("Maximum links erreicht", Color.Red)
                                     ElseIf sRoving < Fix((.sTHR - .sAmp) / gsAdaptationStep) Then
                                         sRoving = Fix((.sTHR - .sAmp) / gsAdaptationStep)
-                                        sHalfVolumeDiff = True
+                                        bWarning = True
                                         frmExp.SetRequestText("Minimum links erreicht", Color.Red)
                                     End If
                                 End With
 
                                 'right:
-                                With gfreqParR(CInt(sRight) - 1)
+                                With gfreqParR(CInt(sElRight) - 1)
                                     If -sRoving > Fix((.sMCL - .sAmp) / gsAdaptationStep) Then
                                         sRoving = -Fix((.sMCL - .sAmp) / gsAdaptationStep)
-                                        sHalfVolumeDiff = True
+                                        bWarning = True
                                         frmExp.SetRequestText("Maximum rechts erreicht", Color.Red)
                                     ElseIf -sRoving < Fix((.sTHR - .sAmp) / gsAdaptationStep) Then
                                         sRoving = -Fix((.sTHR - .sAmp) / gsAdaptationStep)
-                                        sHalfVolumeDiff = True
+                                        bWarning = True
                                         frmExp.SetRequestText("Minimum rechts erreicht", Color.Red)
                                     End If
 
@@ -615,26 +615,26 @@ E2:
                                 End With
                             End If
 
-                            If Not sHalfVolumeDiff Then frmExp.SetRequestText(gszExpRequestText(glExpType), Color.Empty)
+                            If Not bWarning Then frmExp.SetRequestText(gszExpRequestText(glExpType), Color.Empty)
 
                             'Create stim A if not existing:
-                            sAmpLeft = gfreqParL(CInt(sLeft) - 1).sAmp + sRoving * gsAdaptationStep
+                            sAmpLeft = gfreqParL(CInt(sElLeft) - 1).sAmp + sRoving * gsAdaptationStep
                             szStim += " Left: " & TStr(sAmpLeft) & " Right: " & TStr(sAmpRight)
                             frmMain.SetStatus(szStim)
                             'Stim A left:
-                            szLeft = CreateStimFileName(CInt(sLeft), sAmpLeft, 0)
+                            szLeft = CreateStimFileName(CInt(sElLeft), sAmpLeft, 0)
                             ' CreateStimFileName gets the same channel, level and side as in
                             ' OnCreateAllStimuli. Files made there are reused, and only
                             ' missing levels are created here.
                             If Not CheckStimulationFile(szLeft) Then
-                                szError = CreateStimulus(CInt(sLeft), 0, sAmpLeft, szLeft)
+                                szError = CreateStimulus(CInt(sElLeft), 0, sAmpLeft, szLeft)
                                 If Len(szError) Then GoTo E2
                             End If
 
                             'Stim A right
-                            szRight = CreateStimFileName(CInt(sRight), sAmpRight, 1)
+                            szRight = CreateStimFileName(CInt(sElRight), sAmpRight, 1)
                             If Not CheckStimulationFile(szRight) Then
-                                szError = CreateStimulus(CInt(sRight), 1, sAmpRight, szRight)
+                                szError = CreateStimulus(CInt(sElRight), 1, sAmpRight, szRight)
                                 If Len(szError) Then GoTo E2
                             End If
 
@@ -728,15 +728,15 @@ E2:
                                     sRoving += 1
                                     szStim = "[Left] "
                                     lReversals = lReversals + 1
-                                    sHalfVolumeDiff = False
+                                    bWarning = False
                                 Case 1
                                     sRoving -= 1
                                     szStim = "[Right] "
                                     lReversals = lReversals + 1
-                                    sHalfVolumeDiff = False
+                                    bWarning = False
                                 Case 2, 3
                                     szStim = "[Repeat] "
-                                    sHalfVolumeDiff = True
+                                    bWarning = True
                             End Select
 
                         Loop Until Not lResponse = 0 And Not lResponse = 1 And lReversals > 2
