@@ -1,6 +1,5 @@
 Option Explicit On 
 
-Imports Microsoft.DirectX.DirectInput
 Imports System.Windows.Forms
 Imports VB6 = Microsoft.VisualBasic.Compatibility.VB6
 
@@ -234,7 +233,6 @@ E0:
 
     Public Function OnStimulateSelected(ByRef lRow As Integer, ByRef lTO As Integer, ByRef szLeft As String, ByRef szRight As String) As String
         Dim szError As String
-        Dim i As Integer
         Dim lSilence As Integer
 
         Dim lTime As Long
@@ -501,15 +499,8 @@ E2:
         Dim sElLeft, sElRight As Double
         Dim sAmpLeft, sAmpRight As Single
 
-        Dim bAdditionalNoise As Boolean
-
-        Dim lChan As Integer
-        Dim sLevel As Double
-
         Dim lOrder As Integer
         Dim sRoving As Double
-
-        Dim i As Integer
 
         Dim lResponse As Integer
         Dim lTime As Long

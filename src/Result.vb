@@ -165,13 +165,12 @@ Module Result
         Dim lElL, lElR As Integer
         Dim rResult() As ResultEntry = Nothing
         Dim lUbound As Integer = -1
-        Dim dSumL, dSumR, dTemp1, dTemp2 As Double
-        Dim dCnt, dSum As Single
+        Dim dTemp1, dTemp2 As Double
+        Dim dSum As Single
         Dim sPre As String
 
         rForm.Init()
 
-        dCnt = 0
         dSum = 0
         sPre = ""
 
