@@ -193,7 +193,7 @@ Friend Module Events
                         .Clear()
                         ' Every left/right electrode pair appears twice, once for each ORDER.
                         ' Example: 3 left and 2 right electrodes give 3*2*2 = 12 items.
-                        .ItemCount = CInt((UBound(glElL) + 1) * (UBound(glElR) + 1) * 2)
+                        .ItemCount = (UBound(glElL) + 1) * (UBound(glElR) + 1) * 2
                         lIndex = 0
                         For i = 0 To UBound(glElL)
                             For j = 0 To UBound(glElR)

@@ -287,8 +287,8 @@ Module Result
 
                     ' Population standard deviation, dividing by n rather than n - 1: amplitudes 2
                     ' and 4 give mean 3, squared deviations 1 + 1 = 2, 2 / 2 = 1, root 1.
-                    .Item(lIndexTemp, 4) = TStr(Math.Round(System.Math.Sqrt(dTemp1 / TStr(rResult(lIndexTemp).lCnt)), 1))
-                    .Item(lIndexTemp, 5) = TStr(Math.Round(System.Math.Sqrt(dTemp2 / TStr(rResult(lIndexTemp).lCnt)), 1))
+                    .Item(lIndexTemp, 4) = TStr(Math.Round(System.Math.Sqrt(dTemp1 / rResult(lIndexTemp).lCnt), 1))
+                    .Item(lIndexTemp, 5) = TStr(Math.Round(System.Math.Sqrt(dTemp2 / rResult(lIndexTemp).lCnt), 1))
 
                 End If
 
